@@ -1,0 +1,10 @@
+Public Class ClsConexion
+    Public SQL_SERVIDOR As String
+
+    Public Sub BDD_(ByVal BDD As String)
+
+        StrCon = "Data Source=" & mi_Servidor & ";Initial Catalog=" & bdempresa & ";Persist Security Info=True;User ID=" & user & ";Password=" & pass & ";Connect Timeout=40"
+
+    End Sub
+
+End Class

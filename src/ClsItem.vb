@@ -1,0 +1,123 @@
+Public Class ClsItem
+
+    Private _coditem As String
+    Private _nomitem As String
+    Private _ctaitem As String
+    Private _activo As String
+    Private _bd As BD
+    Private _isondatabase As Boolean
+
+    Public Sub New(ByVal strCon As String)
+        _bd = New BD(strCon)
+    End Sub
+
+    Public Property coditem() As String
+        Get
+            Return _coditem
+        End Get
+        Set(ByVal Value As String)
+            _coditem = Value
+        End Set
+    End Property
+
+    Public Property nomitem() As String
+        Get
+            Return _nomitem
+        End Get
+        Set(ByVal Value As String)
+            _nomitem = Value
+        End Set
+    End Property
+
+    Public Property ctaitem() As String
+        Get
+            Return _ctaitem
+        End Get
+        Set(ByVal Value As String)
+            _ctaitem = Value
+        End Set
+    End Property
+    Public Property activo() As String
+        Get
+            Return _activo
+        End Get
+        Set(ByVal Value As String)
+            _activo = Value
+        End Set
+    End Property
+    Public Function Leer() As Boolean
+        Dim sql As String
+        Dim dr As SqlClient.SqlDataReader
+
+        sql = " SELECT * FROM ConItem "
+        sql += " WHERE codigo = " & _coditem
+
+        dr = _bd.obtenerDatos(sql)
+
+        If dr.Read Then
+            _isondatabase = True
+            Leer = True
+        Else
+            _isondatabase = False
+            Leer = False
+        End If
+
+        dr.Close()
+    End Function
+
+    Public Function Grabar(Optional ByVal sincod As Boolean = False) As Boolean
+        Dim sql As String
+
+        If _isondatabase Then
+
+            sql = " UPDATE conItem "
+            sql += " SET    descripcion = '" & _nomitem & "'"
+            sql += ",       cuenta = '" & _ctaitem & "'"
+            sql += ",       fecmod = GETDATE()"
+            sql += " WHERE   codigo = " & _coditem
+        Else
+            sql = " INSERT INTO conitem (codigo"
+            sql += "                   ,descripcion"
+            sql += "                   ,cuenta"
+            sql += ")"
+            sql += " VALUES ( " & _coditem
+            sql += "         ,'" & _nomitem & "'"
+            sql += "         ,'" & _ctaitem & "'"
+            sql += " )"
+
+        End If
+
+
+        Grabar = _bd.EjecutarSQL(sql)
+        _isondatabase = Grabar
+
+
+    End Function
+
+    Public Function Uso() As Boolean
+        Dim dr As SqlClient.SqlDataReader
+        Dim total As Integer
+        Uso = False
+        Dim sql As String
+        sql = " select COUNT(numero) as Total from conComprobantes"
+        sql += " WHERE item = " & _coditem
+
+        dr = _bd.obtenerDatos(sql)
+        If IsNothing(dr) Then
+            Exit Function
+        End If
+
+        If dr.HasRows Then
+            If dr.Read Then
+                total = dr("Total")
+
+                If total > 0 Then
+                    Uso = True
+                    Exit Function
+                End If
+            End If
+        End If
+
+        dr.Close()
+    End Function
+End Class
