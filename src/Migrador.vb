@@ -51,7 +51,7 @@ Public Class Migrador
         Dim lineas As Integer = New ClsMigrador(StrCon).CantidadLineas(TxtArchivo.Text)
         If lineas < 0 Then Exit Sub
         PrgMigracion.Value = 0
-        PrgMigracion.Maximum = lineas
+        PrgMigracion.Maximum = lineas - 1
         Dim registros As Integer = Migrar(CboTabla.Text, TxtArchivo.Text)
         Info_Msgbox("Se migraron " & registros & " registros a " & CboTabla.Text)
     End Sub
