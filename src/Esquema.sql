@@ -1,0 +1,224 @@
+-- Tablas y procedimientos de la base de datos contable que usan las clases de Migradores.
+-- T-SQL para SQL Server; los lotes van separados por GO.
+
+CREATE TABLE conTipoAnalisis (
+    tipoAnalisis int NOT NULL PRIMARY KEY,
+    descripcion varchar(100) NULL
+)
+GO
+CREATE TABLE ConAnalisis (
+    tipoAnalisis int NOT NULL,
+    codigoAnalisis int NOT NULL,
+    descripcion varchar(100) NULL,
+    ctacontable varchar(20) NULL,
+    PRIMARY KEY (tipoAnalisis, codigoAnalisis)
+)
+GO
+CREATE TABLE conBancos (
+    idBanco int NOT NULL PRIMARY KEY,
+    nombre varchar(100) NULL,
+    codsbif varchar(10) NULL
+)
+GO
+CREATE TABLE conContactos (
+    rutcte numeric(12, 0) NOT NULL,
+    codsuc int NOT NULL,
+    codcon int NOT NULL,
+    dircon varchar(100) NULL,
+    nomcon varchar(100) NULL,
+    carcon varchar(50) NULL,
+    emacon varchar(100) NULL,
+    foncon1 varchar(20) NULL,
+    foncon2 varchar(20) NULL,
+    faxcon1 varchar(20) NULL,
+    coment varchar(255) NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    PRIMARY KEY (rutcte, codsuc, codcon)
+)
+GO
+CREATE TABLE ConItem (
+    codigo int NOT NULL PRIMARY KEY,
+    descripcion varchar(100) NULL,
+    cuenta varchar(20) NULL,
+    fecmod datetime NULL
+)
+GO
+CREATE TABLE ConMonedas (
+    codmon int NOT NULL PRIMARY KEY,
+    nommon varchar(50) NULL,
+    sigmon varchar(10) NULL,
+    mandec varchar(10) NULL
+)
+GO
+CREATE TABLE conParidades (
+    codmon int NOT NULL,
+    fecpar datetime NOT NULL,
+    monpar numeric(18, 4) NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    PRIMARY KEY (codmon, fecpar)
+)
+GO
+CREATE TABLE VenParidades (
+    codmon int NOT NULL,
+    año int NOT NULL,
+    dia int NOT NULL,
+    mes01 numeric(18, 4) NULL,
+    mes02 numeric(18, 4) NULL,
+    mes03 numeric(18, 4) NULL,
+    mes04 numeric(18, 4) NULL,
+    mes05 numeric(18, 4) NULL,
+    mes06 numeric(18, 4) NULL,
+    mes07 numeric(18, 4) NULL,
+    mes08 numeric(18, 4) NULL,
+    mes09 numeric(18, 4) NULL,
+    mes10 numeric(18, 4) NULL,
+    mes11 numeric(18, 4) NULL,
+    mes12 numeric(18, 4) NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    PRIMARY KEY (codmon, año, dia)
+)
+GO
+CREATE TABLE VenPeriodos (
+    año int NOT NULL PRIMARY KEY,
+    mes01 bit NULL,
+    mes02 bit NULL,
+    mes03 bit NULL,
+    mes04 bit NULL,
+    mes05 bit NULL,
+    mes06 bit NULL,
+    mes07 bit NULL,
+    mes08 bit NULL,
+    mes09 bit NULL,
+    mes10 bit NULL,
+    mes11 bit NULL,
+    mes12 bit NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL
+)
+GO
+CREATE TABLE conPlanCuentas (
+    periodo int NOT NULL,
+    cuenta varchar(20) NOT NULL,
+    descripcion varchar(100) NULL,
+    marcaCtacte int NULL,
+    marcaDocumento int NULL,
+    marcaItem int NULL,
+    marcaMoneda int NULL,
+    marcaNegocio int NULL,
+    marcaAnalisis int NULL,
+    tipoAnalisis int NULL,
+    Ifrs varchar(20) NULL,
+    ClasForm1847 varchar(20) NULL,
+    CodForm22 varchar(20) NULL,
+    Naturaleza int NULL,
+    Clase int NULL,
+    Subclase int NULL,
+    Imputacion int NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    PRIMARY KEY (periodo, cuenta)
+)
+GO
+CREATE TABLE conPlanIFRS (
+    periodo int NOT NULL,
+    cuenta varchar(20) NOT NULL,
+    descripcion varchar(100) NULL,
+    marcaCtacte int NULL,
+    marcaDocumento int NULL,
+    marcaItem int NULL,
+    marcaMoneda int NULL,
+    marcaNegocio int NULL,
+    tipoAnalisis int NULL,
+    Ifrs varchar(20) NULL,
+    ClasForm1847 varchar(20) NULL,
+    CodForm22 varchar(20) NULL,
+    Naturaleza int NULL,
+    Clase int NULL,
+    Subclase int NULL,
+    Imputacion int NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    PRIMARY KEY (periodo, cuenta)
+)
+GO
+CREATE TABLE VenCondicionPago (
+    codpag int NOT NULL PRIMARY KEY,
+    nompag varchar(100) NULL,
+    candia int NULL,
+    tippag int NULL,
+    coment varchar(255) NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    logmod varchar(20) NULL,
+    fecmod datetime NULL,
+    cuentacontable varchar(20) NULL,
+    cuentacontable2 varchar(20) NULL
+)
+GO
+CREATE TABLE conTipoComprobante (
+    codigo int NOT NULL PRIMARY KEY,
+    descripcion varchar(100) NULL
+)
+GO
+CREATE TABLE conUnidadNegocio (
+    idunineg int NOT NULL PRIMARY KEY,
+    descripcion varchar(100) NULL
+)
+GO
+-- Una fila por línea de comprobante.
+CREATE TABLE conComprobantes (
+    tipo int NOT NULL,
+    clasificacion int NULL,
+    numero int NOT NULL,
+    fecha datetime NOT NULL,
+    glosa varchar(255) NULL,
+    linea int NOT NULL,
+    cuenta varchar(20) NULL,
+    debe numeric(18, 2) NULL,
+    haber numeric(18, 2) NULL,
+    glosa_linea varchar(255) NULL,
+    ctacte numeric(12, 0) NULL,
+    item int NULL,
+    tipo_docto int NULL,
+    num_docto numeric(12, 0) NULL,
+    vencimiento datetime NULL,
+    analisis int NULL,
+    uni_negocio int NULL,
+    moneda int NULL,
+    tasa_cambio numeric(18, 4) NULL,
+    grupo int NULL,
+    flujo int NULL,
+    loging varchar(20) NULL,
+    fecing datetime NULL,
+    origen varchar(10) NULL
+)
+GO
+CREATE PROCEDURE sp_conComprobante_Ins
+    @tipo int, @clasificacion int, @numero int, @fecha datetime, @glosa varchar(255), @linea int,
+    @cuenta varchar(20), @debe numeric(18, 2), @haber numeric(18, 2), @glosa_linea varchar(255),
+    @ctacte numeric(12, 0), @item int, @tipo_docto int, @num_docto numeric(12, 0),
+    @vencimiento datetime, @analisis int, @uni_negocio int, @moneda int,
+    @tasa_cambio numeric(18, 4), @grupo int, @flujo int, @loging varchar(20), @origen varchar(10)
+AS
+INSERT INTO conComprobantes (tipo, clasificacion, numero, fecha, glosa, linea, cuenta, debe, haber,
+    glosa_linea, ctacte, item, tipo_docto, num_docto, vencimiento, analisis, uni_negocio, moneda,
+    tasa_cambio, grupo, flujo, loging, fecing, origen)
+VALUES (@tipo, @clasificacion, @numero, @fecha, @glosa, @linea, @cuenta, @debe, @haber,
+    @glosa_linea, @ctacte, @item, @tipo_docto, @num_docto, @vencimiento, @analisis, @uni_negocio,
+    @moneda, @tasa_cambio, @grupo, @flujo, @loging, GETDATE(), @origen)
+GO
