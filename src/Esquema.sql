@@ -222,3 +222,90 @@ VALUES (@tipo, @clasificacion, @numero, @fecha, @glosa, @linea, @cuenta, @debe, 
     @glosa_linea, @ctacte, @item, @tipo_docto, @num_docto, @vencimiento, @analisis, @uni_negocio,
     @moneda, @tasa_cambio, @grupo, @flujo, @loging, GETDATE(), @origen)
 GO
+-- Registro de empresas; las clases lo leen en la base peldarex del mismo servidor.
+CREATE TABLE Empresas (
+    rut numeric(12, 0) NOT NULL PRIMARY KEY,
+    empresa varchar(100) NULL,
+    dv varchar(1) NULL
+)
+GO
+-- Documentos de los sistemas de ventas, cotizaciones e inventario: sólo las columnas que cuentan
+-- los procedimientos de uso.
+CREATE TABLE venDocumentos (
+    rutcte numeric(12, 0) NULL,
+    codsuc int NULL,
+    codcon int NULL,
+    codpag int NULL,
+    codmon int NULL,
+    codana int NULL,
+    idunineg int NULL
+)
+GO
+CREATE TABLE cotCotizaciones (
+    rutcte numeric(12, 0) NULL,
+    codsuc int NULL,
+    codcon int NULL,
+    codpag int NULL,
+    codmon int NULL,
+    codana int NULL,
+    idunineg int NULL
+)
+GO
+CREATE TABLE invDocumentos (
+    rutcte numeric(12, 0) NULL,
+    codsuc int NULL,
+    codcon int NULL,
+    codpag int NULL,
+    codmon int NULL,
+    codana int NULL,
+    idunineg int NULL
+)
+GO
+CREATE PROCEDURE sp_ConAnalisis_uso @codana numeric(18, 0)
+AS
+SELECT (SELECT COUNT(*) FROM venDocumentos WHERE codana = @codana) AS TOTVEN,
+       (SELECT COUNT(*) FROM cotCotizaciones WHERE codana = @codana) AS TOTCOT,
+       (SELECT COUNT(*) FROM invDocumentos WHERE codana = @codana) AS TOTINV
+GO
+CREATE PROCEDURE sp_solContacto_uso @rutcte numeric(12, 0), @codsuc numeric(18, 0), @codcon numeric(18, 0)
+AS
+SELECT (SELECT COUNT(*) FROM venDocumentos WHERE rutcte = @rutcte AND codsuc = @codsuc AND codcon = @codcon) AS TOTVEN,
+       (SELECT COUNT(*) FROM cotCotizaciones WHERE rutcte = @rutcte AND codsuc = @codsuc AND codcon = @codcon) AS TOTCOT,
+       (SELECT COUNT(*) FROM invDocumentos WHERE rutcte = @rutcte AND codsuc = @codsuc AND codcon = @codcon) AS TOTINV
+GO
+CREATE PROCEDURE sp_conMoneda_uso @codmon numeric(18, 0)
+AS
+SELECT (SELECT COUNT(*) FROM venDocumentos WHERE codmon = @codmon) AS TOTVEN,
+       (SELECT COUNT(*) FROM cotCotizaciones WHERE codmon = @codmon) AS TOTCOT,
+       (SELECT COUNT(*) FROM invDocumentos WHERE codmon = @codmon) AS TOTINV
+GO
+CREATE PROCEDURE sp_venPago_uso @codpag numeric(18, 0)
+AS
+SELECT (SELECT COUNT(*) FROM venDocumentos WHERE codpag = @codpag) AS TOTVEN,
+       (SELECT COUNT(*) FROM cotCotizaciones WHERE codpag = @codpag) AS TOTCOT,
+       (SELECT COUNT(*) FROM invDocumentos WHERE codpag = @codpag) AS TOTINV
+GO
+CREATE PROCEDURE sp_conUnidadNegocio_uso @idunineg numeric(18, 0)
+AS
+SELECT (SELECT COUNT(*) FROM venDocumentos WHERE idunineg = @idunineg) AS TOTVEN,
+       (SELECT COUNT(*) FROM cotCotizaciones WHERE idunineg = @idunineg) AS TOTCOT,
+       (SELECT COUNT(*) FROM invDocumentos WHERE idunineg = @idunineg) AS TOTINV
+GO
+CREATE PROCEDURE sp_conComprobantes_Sel @tipo int, @numero int, @año int
+AS
+SELECT * FROM conComprobantes
+WHERE tipo = @tipo AND numero = @numero AND YEAR(fecha) = @año
+ORDER BY linea
+GO
+CREATE PROCEDURE sp_cotPlantilla_Empresa @rut numeric(12, 0)
+AS
+SELECT rut, empresa, dv FROM peldarex.dbo.Empresas WHERE rut = @rut
+GO
+CREATE PROCEDURE sp_conPlantillaComprobante @tipo int, @numero int
+AS
+SELECT c.*, p.descripcion AS descripcion_cuenta
+FROM conComprobantes c
+LEFT JOIN conPlanCuentas p ON p.cuenta = c.cuenta AND p.periodo = YEAR(c.fecha)
+WHERE c.tipo = @tipo AND c.numero = @numero
+ORDER BY c.linea
+GO

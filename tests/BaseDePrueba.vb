@@ -15,8 +15,12 @@ Public Class BaseDePrueba
 
     Public Sub New()
         _servidor = New SqlServer.Servidor(0, Carpeta, "Esquema.sql")
+    End Sub
+
+    ''' <summary>Fills the window's globals for a database of the stand-in and builds StrCon.</summary>
+    Public Sub Conectar(ByVal base As String)
         mi_Servidor = "localhost," & _servidor.Puerto
-        bdempresa = "prueba"
+        bdempresa = base
         user = "prueba"
         pass = "clave"
         login_id = user
@@ -24,10 +28,10 @@ Public Class BaseDePrueba
         conexion.BDD_(bdempresa)
     End Sub
 
-    ''' <summary>The rows a query gives on a database file, a line each, fields joined by "|".</summary>
-    Public Function Filas(ByVal consulta As String, Optional ByVal base As String = "prueba") As String
+    ''' <summary>The rows a query gives on the database file, a line each, fields joined by "|".</summary>
+    Public Function Filas(ByVal consulta As String) As String
         Dim lineas As New List(Of String)
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Carpeta, base & ".db") & ";Pooling=False")
+        Using con As New SqliteConnection("Data Source=" & Path.Combine(Carpeta, bdempresa & ".db") & ";Pooling=False")
             con.Open()
             Using comando As New SqliteCommand(consulta, con), lector As SqliteDataReader = comando.ExecuteReader()
                 While lector.Read()

@@ -25,6 +25,7 @@ Public Class MigracionTests
     <InlineData("Unidades de Negocio", "codcen;nomcen" & vbLf & "1;Casa Matriz" & vbLf & "2;Sucursal", "SELECT idunineg, descripcion FROM conUnidadNegocio ORDER BY 1, 2", "1|Casa Matriz" & vbLf & "2|Sucursal")>
     <InlineData("Comprobantes", "tipo;clasificacion;numero;fecha;glosa;linea;cuenta;debe;haber;glosa_linea;ctacte;vencimiento" & vbLf & "1;1;100;2024-03-15;Venta;1;1101001;1000;0;Cobro;76123456;2024-04-15" & vbLf & "1;1;100;2024-03-15;Venta;2;4101001;0;1000,5;Venta;0;2024-03-15", "SELECT tipo, numero, fecha, glosa, linea, cuenta, debe, haber, glosa_linea, ctacte, item, loging, origen FROM conComprobantes ORDER BY linea", "1|100|2024-03-15|VENTA|1|1101001|1000|0|COBRO|76123456|0|prueba|MIG" & vbLf & "1|100|2024-03-15|VENTA|2|4101001|0|1000.5|VENTA|0|0|prueba|MIG")>
     Public Sub MigrarLlevaLosRegistrosALaTabla(ByVal tabla As String, ByVal contenido As String, ByVal consulta As String, ByVal esperado As String)
+        _base.Conectar("migracion")
         Dim archivo As String = Path.GetTempFileName()
         File.WriteAllText(archivo, contenido, Text.Encoding.Default)
         Using ventana As New Migrador()
