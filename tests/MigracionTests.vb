@@ -40,4 +40,29 @@ Public Class MigracionTests
         End Using
         File.Delete(archivo)
     End Sub
+
+    <Fact>
+    Public Sub ElBotonMigrarConectaConLosCamposDeLaVentana()
+        _base.Conectar("otra")
+        Dim archivo As String = Path.GetTempFileName()
+        File.WriteAllLines(archivo, {"codban;nomban;codsbif", "1;Banco Uno;001", "2;Banco Dos;002"})
+        Using ventana As New Migrador()
+            ventana.Show()
+            ventana.TxtServidor.Text = mi_Servidor
+            ventana.TxtBaseDatos.Text = "ventana"
+            ventana.TxtUsuario.Text = "ana"
+            ventana.TxtClave.Text = "secreta"
+            ventana.CboTabla.SelectedItem = "Bancos"
+            ventana.TxtArchivo.Text = archivo & ".no"
+            Assert.Equal({"Atención"}, BaseDePrueba.Cuadros(Sub() ventana.BtnMigrar.PerformClick()))
+            Assert.Equal(0, ventana.PrgMigracion.Value)
+
+            ventana.TxtArchivo.Text = archivo
+            Assert.Equal({"Información"}, BaseDePrueba.Cuadros(Sub() ventana.BtnMigrar.PerformClick()))
+            Assert.Equal(ventana.PrgMigracion.Maximum, ventana.PrgMigracion.Value)
+        End Using
+        Assert.Equal("ana", login_id)
+        Assert.Equal("1|Banco Uno|001" & vbLf & "2|Banco Dos|002", _base.Filas("SELECT idBanco, nombre, codsbif FROM conBancos ORDER BY 1"))
+        File.Delete(archivo)
+    End Sub
 End Class
