@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Text
-
 ''' <summary>
 ''' Ventana principal: migra un archivo de texto a la tabla elegida, a través de su clase.
 ''' </summary>

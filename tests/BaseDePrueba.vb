@@ -1,6 +1,3 @@
-Imports System.Windows.Forms
-Imports Microsoft.Data.Sqlite
-
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>

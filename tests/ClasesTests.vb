@@ -1,5 +1,3 @@
-Imports System.Data
-
 Public Class ClasesTests
     Implements IClassFixture(Of BaseDePrueba)
 
