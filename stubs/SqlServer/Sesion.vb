@@ -141,11 +141,12 @@ Public Class Sesion
     ' Only sp_executesql (ProcID 10) is called: @stmt, @params, then the parameters' values.
     Private Function Rpc(ByVal datos As Byte()) As Byte()
         Dim posicion As Integer = BitConverter.ToInt32(datos, 0)
+        Dim porNumero As Boolean = BitConverter.ToUInt16(datos, posicion) = &HFFFF
         Dim procedimiento As Integer = BitConverter.ToUInt16(datos, posicion + 2)
         posicion += 6
         Dim valores As New List(Of KeyValuePair(Of String, Object))
         Try
-            If BitConverter.ToUInt16(datos, posicion - 6) <> &HFFFF OrElse procedimiento <> 10 Then
+            If Not porNumero OrElse procedimiento <> 10 Then
                 Throw New NotSupportedException("Sólo se atiende sp_executesql")
             End If
             While posicion < datos.Length
