@@ -152,6 +152,8 @@ Public Class Sesion
             While posicion < datos.Length
                 Dim nombre As String = Encoding.Unicode.GetString(datos, posicion + 1, datos(posicion) * 2)
                 posicion += 1 + datos(posicion) * 2 + 1
+                ' A parameter whose value is Nothing goes marked as default, which a query has none of.
+                If (datos(posicion - 1) And 2) = 2 Then Throw New Exception("The parameterized query expects the parameter '" & nombre & "', which was not supplied.")
                 valores.Add(New KeyValuePair(Of String, Object)(nombre, LeerValor(datos, posicion)))
             End While
         Catch ex As Exception
@@ -166,9 +168,15 @@ Public Class Sesion
         Return Responder(CStr(valores(0).Value), parametros, True)
     End Function
 
-    ' Strings (NVARCHAR, NCHAR) are the only type the project sends.
+    ' Strings (NVARCHAR, NCHAR) and integers (INTN of 4 or 8 bytes) are the types the project sends.
     Private Shared Function LeerValor(ByVal datos As Byte(), ByRef posicion As Integer) As Object
         Dim tipo As Byte = datos(posicion)
+        If tipo = &H26 Then
+            Dim bytes As Integer = datos(posicion + 2)
+            posicion += 3 + bytes
+            If bytes = 0 Then Return Nothing
+            Return If(bytes = 8, BitConverter.ToInt64(datos, posicion - 8), CLng(BitConverter.ToInt32(datos, posicion - 4)))
+        End If
         If tipo <> &HE7 AndAlso tipo <> &HEF Then Throw New NotSupportedException("Tipo de parámetro no atendido: " & tipo)
         Dim largo As Integer = BitConverter.ToUInt16(datos, posicion + 8)
         posicion += 10
