@@ -3,7 +3,7 @@ Public Class ClsConexion
 
     Public Sub BDD_(ByVal BDD As String)
 
-        StrCon = "Data Source=" & mi_Servidor & ";Initial Catalog=" & bdempresa & ";Persist Security Info=True;User ID=" & user & ";Password=" & pass & ";Connect Timeout=40"
+        StrCon = "Data Source=" & mi_Servidor & ";Initial Catalog=" & BDD & ";Persist Security Info=True;User ID=" & user & ";Password=" & pass & ";Connect Timeout=40"
 
     End Sub
 

@@ -40,7 +40,7 @@ Module MdlGlobales
         ' open.
         ErrorLog(sPathName, sMsg, sMsg2)                         'Guarda el mensaje en el archivo de log
         If MostrarMsgBox Then                                    'Esto determina si se debe o no mostrar un mensaje al usuario
-            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
+            MessageBoxEx.Show(sMsg, titulo, MessageBoxButtons.OK, TipoDeMsgBox)
         End If
         ' Reporting happens only when both the global switch and the per-call flag are True.
         If informar_errores And info_error Then
@@ -63,10 +63,10 @@ Module MdlGlobales
             ' The header timestamp shows "/" even where the culture writes dates with "-".
             sLogFormat = DateTime.Now.ToShortDateString().ToString().Replace("-", "/") & " " & DateTime.Now.ToLongTimeString().ToString() & " ==> "
 
-            ' Every "." in the path gets the date inserted, so only the file name may contain a
-            ' dot. For example, "log\migrador_log.txt" with short date "05/03/2024" becomes
+            ' The date goes before the file name's extension, so a dot in a folder name stays. For
+            ' example, "log\migrador_log.txt" with short date "05/03/2024" becomes
             ' "log\migrador_log_05032024.txt", giving one file per day.
-            sFecha = sPathName.Replace(".", "_" & sErrorTime & ".")
+            sFecha = Path.ChangeExtension(sPathName, Nothing) & "_" & sErrorTime & Path.GetExtension(sPathName)
             ' Creo el archivo si es que no existe
             If Not File.Exists(sFecha) Then
                 ' Adquiero la información que pertenece a la cabecera
@@ -82,27 +82,29 @@ Module MdlGlobales
                 sErrMsg2 = sErrMsg2 + vbCrLf & "                        Instalación: " + My.Application.Info.DirectoryPath
             End If
             ' Abrimos el archivo y escribimos
-            Dim sw As New StreamWriter(sFecha, True)
-            sw.WriteLine(sLogFormat & sErrMsg1)
+            Using sw As New StreamWriter(sFecha, True)
+                sw.WriteLine(sLogFormat & sErrMsg1)
 
-            ' Verifico que no venga vacío el parámetro sErrMsg2
-            If sErrMsg2 <> Nothing Then
-                sw.WriteLine("                        " & sErrMsg2)
-            End If
+                ' Verifico que no venga vacío el parámetro sErrMsg2
+                If sErrMsg2 <> Nothing Then
+                    sw.WriteLine("                        " & sErrMsg2)
+                End If
 
-            sw.Flush()
-            sw.Close()
-            sw.Dispose()
+                sw.Flush()
+                sw.Close()
+            End Using
             ' Holds the full dated path of the last file written.
             logfile = sFecha
 
         Catch ex As Exception
             ' The retry passes no sErrMsg2, so the caller's second message is not logged, and
-            ' errors while creating the directory are swallowed.
+            ' errors while creating the directory are swallowed. Only a missing directory is
+            ' retried: a file that can't be written in an existing one is given up.
             Try
                 ' Hubieron inconvenientes, casi siempre por falta
                 ' del directorio donde se pondrá el Log
                 Dim fi As New System.IO.FileInfo(sPathName)
+                If IO.Directory.Exists(fi.DirectoryName) Then Exit Sub
                 ' Creamos el directorio, sólo la parte "Directory"
                 IO.Directory.CreateDirectory(fi.DirectoryName)
                 ' Hacemos una llamada recursiva

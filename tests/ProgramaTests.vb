@@ -10,7 +10,7 @@ Public Class ProgramaTests
 
     <Fact>
     Public Sub ErrorLogEscribeUnArchivoPorDiaConLaCabeceraSoloAlCrearlo()
-        Dim carpeta As String = Path.Combine(Path.GetTempPath(), "log" & Guid.NewGuid().ToString("N"))
+        Dim carpeta As String = Path.Combine(Path.GetTempPath(), "log." & Guid.NewGuid().ToString("N"))
         ErrorLog(Path.Combine(carpeta, "migrador_log.txt"), "primero", "detalle")
         ErrorLog(Path.Combine(carpeta, "migrador_log.txt"), "segundo", "detalle")
 
@@ -21,7 +21,20 @@ Public Class ProgramaTests
         Assert.True(texto.IndexOf("INFO: ") < texto.IndexOf("segundo"))
         Assert.Contains("primero", texto)
         Assert.Contains("detalle", texto.Substring(texto.IndexOf("segundo")))
+
+        ' A log file that can't be written is given up, not retried for ever.
+        Using bloqueo As New FileStream(logfile, FileMode.Open, FileAccess.Read, FileShare.None)
+            ErrorLog(Path.Combine(carpeta, "migrador_log.txt"), "tercero")
+        End Using
+        Assert.DoesNotContain("tercero", File.ReadAllText(logfile))
         Directory.Delete(carpeta, True)
+    End Sub
+
+    <Fact>
+    Public Sub BDD_ConectaALaBaseQueSeLeIndica()
+        bdempresa = "empresa"
+        Call New ClsConexion().BDD_("otra")
+        Assert.Contains(";Initial Catalog=otra;", StrCon)
     End Sub
 
     <Fact>
