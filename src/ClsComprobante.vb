@@ -240,6 +240,7 @@ Public Class ClsComprobante
         sql += " AND DATEPART(year,concomprobantes.fecha) =" & periodo
 
         dr = _bd.obtenerDatos(sql)
+        If IsNothing(dr) Then Return False
         If dr.Read Then
             If Not IsDBNull(dr.Item("numero")) Then
                 _numero = dr.Item("numero")
@@ -260,10 +261,11 @@ Public Class ClsComprobante
 
         LeerComprobante = False
         sql = " sp_conComprobantes_Sel "
-        sql += _tipo
-        sql += "," & _numero
-        sql += "," & Year(_fecha)
-        dr = _bd.obtenerDatos(sql)
+        sql += "@tipo"
+        sql += ", @numero"
+        sql += ", @año"
+        dr = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@tipo", _tipo), New SqlClient.SqlParameter("@numero", _numero), New SqlClient.SqlParameter("@año", Year(_fecha)))
+        If IsNothing(dr) Then Exit Function
         If dr.Read Then
             _isondatabase = True
             LeerComprobante = True
@@ -274,45 +276,56 @@ Public Class ClsComprobante
         Dim sql As String
         Dim data As Boolean = True
 
-        sql = "sp_conComprobante_Ins " & _tipo
-        sql += ",  " & _clasificacion
+        sql = "sp_conComprobante_Ins @tipo"
+        sql += ", @clasificacion"
 
-        sql += ",  " & _numero
-        sql += ", '" & _fecha & "'"
-        sql += ", '" & _glosa.ToUpper.Trim & "'"
-        sql += ",  " & _linea
-        sql += ",  " & _cuenta
-        sql += ",  0" & _debe.Replace(",", ".")
+        sql += ", @numero"
+        sql += ", @fecha"
+        sql += ", @glosa"
+        sql += ", @linea"
+        sql += ", @cuenta"
+        sql += ", @debe"
 
-        sql += ",  0" & _haber.Replace(",", ".")
+        sql += ", @haber"
 
-        sql += ", '" & _glosa_linea.ToUpper.Trim & "'"
-        sql += ",  " & _ctacte.Replace(".", "")
+        sql += ", @glosa_linea"
+        sql += ", @ctacte"
 
-        sql += ",  " & IIf(IsNothing(_item), 0, _item)
-        sql += ",  " & IIf(IsNothing(_tipo_docto), 0, _tipo_docto)
-        sql += ",  " & IIf(IsNothing(_num_docto), 0, _num_docto)
-        sql += ", '" & _vencimiento & "'"
-        sql += ",  " & IIf(IsNothing(_analisis), 0, _analisis)
-        sql += ",  " & IIf(IsNothing(_uni_negocio), 0, _uni_negocio)
-        sql += ",  " & IIf(IsNothing(_moneda), 0, _moneda)
-        sql += ",  " & If(IsNothing(_tasa_cambio), "0", _tasa_cambio.Replace(",", "."))
+        sql += ", @item"
+        sql += ", @tipo_docto"
+        sql += ", @num_docto"
+        sql += ", @vencimiento"
+        sql += ", @analisis"
+        sql += ", @uni_negocio"
+        sql += ", @moneda"
+        sql += ", @tasa_cambio"
 
-        sql += ",  0" & _grupo
-        sql += ",  0" & _flujo
-        sql += ", '" & login_id & "'"
+        sql += ", @grupo"
+        sql += ", @flujo"
+        sql += ", @loging"
         sql += ", 'MIG'"
 
-        data = _bd.EjecutarSQL(sql)
+        data = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@tipo", _tipo), New SqlClient.SqlParameter("@clasificacion", _clasificacion),
+                               New SqlClient.SqlParameter("@numero", _numero), New SqlClient.SqlParameter("@fecha", If(_fecha, "")),
+                               New SqlClient.SqlParameter("@glosa", _glosa.ToUpper.Trim), New SqlClient.SqlParameter("@linea", _linea),
+                               New SqlClient.SqlParameter("@cuenta", _cuenta), New SqlClient.SqlParameter("@debe", "0" & _debe.Replace(",", ".")),
+                               New SqlClient.SqlParameter("@haber", "0" & _haber.Replace(",", ".")), New SqlClient.SqlParameter("@glosa_linea", _glosa_linea.ToUpper.Trim),
+                               New SqlClient.SqlParameter("@ctacte", _ctacte.Replace(".", "")), New SqlClient.SqlParameter("@item", IIf(IsNothing(_item), 0, _item)),
+                               New SqlClient.SqlParameter("@tipo_docto", IIf(IsNothing(_tipo_docto), 0, _tipo_docto)), New SqlClient.SqlParameter("@num_docto", IIf(IsNothing(_num_docto), 0, _num_docto)),
+                               New SqlClient.SqlParameter("@vencimiento", If(_vencimiento, "")), New SqlClient.SqlParameter("@analisis", IIf(IsNothing(_analisis), 0, _analisis)),
+                               New SqlClient.SqlParameter("@uni_negocio", IIf(IsNothing(_uni_negocio), 0, _uni_negocio)), New SqlClient.SqlParameter("@moneda", IIf(IsNothing(_moneda), 0, _moneda)),
+                               New SqlClient.SqlParameter("@tasa_cambio", If(IsNothing(_tasa_cambio), "0", _tasa_cambio.Replace(",", "."))),
+                               New SqlClient.SqlParameter("@grupo", "0" & _grupo), New SqlClient.SqlParameter("@flujo", "0" & _flujo), New SqlClient.SqlParameter("@loging", If(login_id, "")))
         GrabarComprobante = data
     End Function
 
     Public Function Borrar() As Boolean
         Dim sql As String
 
-        sql = "Delete From conComprobantes Where Tipo= " & _tipo
-        sql += " AND Numero= " & _numero
-        Borrar = _bd.EjecutarSQL(sql)
+        sql = "Delete From conComprobantes Where Tipo= @tipo"
+        sql += " AND Numero= @numero"
+        sql += " AND DATEPART(year, fecha) = @año"
+        Borrar = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@tipo", _tipo), New SqlClient.SqlParameter("@numero", _numero), New SqlClient.SqlParameter("@año", Year(_fecha)))
     End Function
 
     Public Function Ds_Plantilla(ByVal tipo As Integer, ByVal numcot As String) As DataSet
@@ -327,12 +340,15 @@ Public Class ClsComprobante
 
             dsc.DataSetName = "Datos"
 
-            sql = "sp_cotPlantilla_Empresa " & rutempresa.ToString
+            sql = "sp_cotPlantilla_Empresa @rut"
             da.SelectCommand.CommandText = sql
+            da.SelectCommand.Parameters.AddWithValue("@rut", rutempresa.ToString)
             da.Fill(dsc, "Empresa")
 
-            sql = "sp_conPlantillaComprobante " & tipo.ToString & "," & numcot.ToString
+            sql = "sp_conPlantillaComprobante @tipo, @numero"
             da.SelectCommand.CommandText = sql
+            da.SelectCommand.Parameters.AddWithValue("@tipo", tipo)
+            da.SelectCommand.Parameters.AddWithValue("@numero", numcot.ToString)
             da.Fill(dsc, "Comprobante")
 
 

@@ -166,6 +166,7 @@ Public Class ClsContactos
         sql += " AND codcon = " & _codcon
 
         dr = _bd.obtenerDatos(sql)
+        If IsNothing(dr) Then Exit Function
 
         If dr.Read Then
             _isondatabase = True
@@ -187,6 +188,7 @@ Public Class ClsContactos
         sql += " AND codcon = " & _codcon
 
         dr = _bd.obtenerDatos(sql)
+        If IsNothing(dr) Then Exit Function
 
         If dr.Read Then
             _isondatabase = True
@@ -201,19 +203,20 @@ Public Class ClsContactos
 
         If _isondatabase Then
             sql = " UPDATE conContactos "
-            sql += " SET    codsuc = '" & _codsuc & "'"
-            sql += "       ,nomcon = '" & _nomcon & "'"
-            sql += "       ,carcon = '" & _carcon & "'"
-            sql += "       ,emacon = '" & _emacon & "'"
-            sql += "       ,foncon1 = '" & _foncon1 & "'"
-            sql += "       ,foncon2 = '" & _foncon2 & "'"
-            sql += "       ,faxcon1 = '" & _faxcon1 & "'"
-            sql += "       ,coment = '" & _coment & "'"
-            sql += "       ,logmod = '" & login_id & "'"
+            sql += " SET    codsuc = @codsuc"
+            sql += "       ,dircon = @dircon"
+            sql += "       ,nomcon = @nomcon"
+            sql += "       ,carcon = @carcon"
+            sql += "       ,emacon = @emacon"
+            sql += "       ,foncon1 = @foncon1"
+            sql += "       ,foncon2 = @foncon2"
+            sql += "       ,faxcon1 = @faxcon1"
+            sql += "       ,coment = @coment"
+            sql += "       ,logmod = @login"
             sql += "       ,fecmod = GETDATE() "
-            sql += " WHERE  codcon = " & _codcon
-            sql += " AND rutcte = " & _rutcte
-            sql += " AND codsuc = " & _codsuc
+            sql += " WHERE  codcon = @codcon"
+            sql += " AND rutcte = @rutcte"
+            sql += " AND codsuc = @codsuc"
 
         Else
             sql = " INSERT INTO conContactos (rutcte "
@@ -232,29 +235,33 @@ Public Class ClsContactos
             sql += "                      ,logmod "
             sql += "                      ,fecmod "
             sql += ")"
-            sql += " VALUES ( " & _rutcte
-            sql += "         ," & _codsuc
-            sql += "         ," & _codcon
-            sql += "         ,'" & _dircon & "'"
-            sql += "         ,'" & _nomcon & "'"
-            sql += "         ,'" & _carcon & "'"
-            sql += "         ,'" & _emacon & "'"
-            sql += "         ,'" & _foncon1 & "'"
-            sql += "         ,'" & _foncon2 & "'"
-            sql += "         ,'" & _faxcon1 & "'"
-            sql += "         ,'" & _coment & "'"
-            sql += "         ,'" & login_id & "'"
+            sql += " VALUES ( @rutcte"
+            sql += "         ,@codsuc"
+            sql += "         ,@codcon"
+            sql += "         ,@dircon"
+            sql += "         ,@nomcon"
+            sql += "         ,@carcon"
+            sql += "         ,@emacon"
+            sql += "         ,@foncon1"
+            sql += "         ,@foncon2"
+            sql += "         ,@faxcon1"
+            sql += "         ,@coment"
+            sql += "         ,@login"
             sql += "         , GETDATE() "
-            sql += "         ,'" & login_id & "'"
+            sql += "         ,@login"
             sql += "         , GETDATE() "
             sql += " )"
         End If
 
 
-        _bd.EjecutarSQL(sql)
+        Grabar = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@rutcte", _rutcte), New SqlClient.SqlParameter("@codsuc", _codsuc),
+                                 New SqlClient.SqlParameter("@codcon", _codcon), New SqlClient.SqlParameter("@dircon", If(_dircon, "")),
+                                 New SqlClient.SqlParameter("@nomcon", If(_nomcon, "")), New SqlClient.SqlParameter("@carcon", If(_carcon, "")),
+                                 New SqlClient.SqlParameter("@emacon", If(_emacon, "")), New SqlClient.SqlParameter("@foncon1", If(_foncon1, "")),
+                                 New SqlClient.SqlParameter("@foncon2", If(_foncon2, "")), New SqlClient.SqlParameter("@faxcon1", If(_faxcon1, "")),
+                                 New SqlClient.SqlParameter("@coment", If(_coment, "")), New SqlClient.SqlParameter("@login", If(login_id, "")))
 
-        _isondatabase = True
-        Grabar = True
+        If Grabar Then _isondatabase = True
     End Function
 
     Public Function Borrar() As Boolean
@@ -264,10 +271,9 @@ Public Class ClsContactos
         sql = " DELETE ConContactos "
         sql += " WHERE rutcte = " & _rutcte
         sql += " AND   codsuc = " & _codsuc
+        sql += " AND   codcon = " & _codcon
 
-        _bd.EjecutarSQL(sql)
-
-        Borrar = True
+        Borrar = _bd.EjecutarSQL(sql)
     End Function
 
 

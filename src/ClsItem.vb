@@ -50,9 +50,10 @@ Public Class ClsItem
         Dim dr As SqlClient.SqlDataReader
 
         sql = " SELECT * FROM ConItem "
-        sql += " WHERE codigo = " & _coditem
+        sql += " WHERE codigo = @coditem"
 
-        dr = _bd.obtenerDatos(sql)
+        dr = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@coditem", _coditem))
+        If IsNothing(dr) Then Exit Function
 
         If dr.Read Then
             _isondatabase = True
@@ -71,24 +72,24 @@ Public Class ClsItem
         If _isondatabase Then
 
             sql = " UPDATE conItem "
-            sql += " SET    descripcion = '" & _nomitem & "'"
-            sql += ",       cuenta = '" & _ctaitem & "'"
+            sql += " SET    descripcion = @nomitem"
+            sql += ",       cuenta = @ctaitem"
             sql += ",       fecmod = GETDATE()"
-            sql += " WHERE   codigo = " & _coditem
+            sql += " WHERE   codigo = @coditem"
         Else
             sql = " INSERT INTO conitem (codigo"
             sql += "                   ,descripcion"
             sql += "                   ,cuenta"
             sql += ")"
-            sql += " VALUES ( " & _coditem
-            sql += "         ,'" & _nomitem & "'"
-            sql += "         ,'" & _ctaitem & "'"
+            sql += " VALUES ( @coditem"
+            sql += "         ,@nomitem"
+            sql += "         ,@ctaitem"
             sql += " )"
 
         End If
 
 
-        Grabar = _bd.EjecutarSQL(sql)
+        Grabar = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@coditem", _coditem), New SqlClient.SqlParameter("@nomitem", If(_nomitem, "")), New SqlClient.SqlParameter("@ctaitem", If(_ctaitem, "")))
         _isondatabase = Grabar
 
 
@@ -100,9 +101,9 @@ Public Class ClsItem
         Uso = False
         Dim sql As String
         sql = " select COUNT(numero) as Total from conComprobantes"
-        sql += " WHERE item = " & _coditem
+        sql += " WHERE item = @coditem"
 
-        dr = _bd.obtenerDatos(sql)
+        dr = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@coditem", _coditem))
         If IsNothing(dr) Then
             Exit Function
         End If
@@ -113,6 +114,7 @@ Public Class ClsItem
 
                 If total > 0 Then
                     Uso = True
+                    dr.Close()
                     Exit Function
                 End If
             End If

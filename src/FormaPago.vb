@@ -132,9 +132,10 @@ Public Class FormaPago
 
         Leer = False
         sql = " SELECT * FROM VenCondicionPago "
-        sql += "WHERE codpag = " & _codpag
+        sql += "WHERE codpag = @codpag"
 
-        dr = _bd.obtenerDatos(sql)
+        dr = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@codpag", _codpag))
+        If IsNothing(dr) Then Exit Function
 
         If dr.Read Then
             _isondatabase = True
@@ -149,17 +150,17 @@ Public Class FormaPago
 
         If _isondatabase Then
             sql = " UPDATE VenCondicionPago "
-            sql += " SET    nompag = '" & _nompag & "'"
-            sql += "       ,candia = " & _candia
-            sql += "       ,tippag = " & _tippag
-            sql += "       ,coment = '" & _coment & "'"
-            sql += "       ,loging = '" & _loging & "'"
-            sql += "       ,fecing = '" & _fecing & "'"
-            sql += "       ,logmod = '" & _logmod & "'"
-            sql += "       ,fecmod = '" & _fecmod & "'"
-            sql += "       ,cuentacontable = '" & _cuentacontable & "'"
-            sql += "       ,cuentacontable2 = '" & _cuentacontable2 & "'"
-            sql += " WHERE  codpag = " & _codpag
+            sql += " SET    nompag = @nompag"
+            sql += "       ,candia = @candia"
+            sql += "       ,tippag = @tippag"
+            sql += "       ,coment = @coment"
+            sql += "       ,loging = @loging"
+            sql += "       ,fecing = @fecing"
+            sql += "       ,logmod = @logmod"
+            sql += "       ,fecmod = @fecmod"
+            sql += "       ,cuentacontable = @cuentacontable"
+            sql += "       ,cuentacontable2 = @cuentacontable2"
+            sql += " WHERE  codpag = @codpag"
         Else
             sql = " INSERT INTO VenCondicionPago (codpag "
             sql += "                   ,nompag "
@@ -173,33 +174,38 @@ Public Class FormaPago
             sql += "                   ,cuentacontable "
             sql += "                   ,cuentacontable2 "
             sql += ")"
-            sql += " VALUES ( " & _codpag
-            sql += "        ,'" & _nompag & "'"
-            sql += "        ,0" & _candia
-            sql += "        ,0" & _tippag
-            sql += "        ,'" & _coment & "'"
-            sql += "        ,'" & _loging & "'"
-            sql += "        ,'" & _fecing & "'"
-            sql += "        ,'" & _logmod & "'"
-            sql += "        ,'" & _fecmod & "'"
-            sql += "        ,'" & _cuentacontable & "'"
-            sql += "        ,'" & _cuentacontable2 & "'"
+            sql += " VALUES ( @codpag"
+            sql += "        ,@nompag"
+            sql += "        ,@candia"
+            sql += "        ,@tippag"
+            sql += "        ,@coment"
+            sql += "        ,@loging"
+            sql += "        ,@fecing"
+            sql += "        ,@logmod"
+            sql += "        ,@fecmod"
+            sql += "        ,@cuentacontable"
+            sql += "        ,@cuentacontable2"
             sql += " )"
         End If
 
-        _bd.EjecutarSQL(sql)
+        ' An empty number of days or type is stored as 0.
+        Grabar = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@codpag", _codpag), New SqlClient.SqlParameter("@nompag", If(_nompag, "")),
+                                 New SqlClient.SqlParameter("@candia", "0" & _candia), New SqlClient.SqlParameter("@tippag", "0" & _tippag),
+                                 New SqlClient.SqlParameter("@coment", If(_coment, "")), New SqlClient.SqlParameter("@loging", If(_loging, "")),
+                                 New SqlClient.SqlParameter("@fecing", If(_fecing, "")), New SqlClient.SqlParameter("@logmod", If(_logmod, "")),
+                                 New SqlClient.SqlParameter("@fecmod", If(_fecmod, "")), New SqlClient.SqlParameter("@cuentacontable", If(_cuentacontable, "")),
+                                 New SqlClient.SqlParameter("@cuentacontable2", If(_cuentacontable2, "")))
 
-        _isondatabase = True
-        Grabar = True
+        If Grabar Then _isondatabase = True
     End Function
 
     Public Function Uso() As String
         Dim dr As SqlClient.SqlDataReader
         Dim total As Integer
         Dim sql As String
-        sql = "exec sp_venPago_uso 0" & _codpag
+        sql = "exec sp_venPago_uso @codpag"
         Dim res As String = ""
-        dr = _bd.obtenerDatos(sql)
+        dr = _bd.obtenerDatos(sql, New SqlClient.SqlParameter("@codpag", "0" & _codpag))
 
         If IsNothing(dr) Then
             Return res
