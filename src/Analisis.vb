@@ -65,6 +65,7 @@ Public Class Analisis
 
         Dim dataReader As SqlDataReader
         dataReader = _bd.obtenerDatos(sql, New SqlParameter("@codana", _codana), New SqlParameter("@tipo", _tipo))
+        If IsNothing(dataReader) Then Exit Function
 
         If dataReader.Read() Then
             _isondatabase = True
@@ -83,6 +84,7 @@ Public Class Analisis
 
         Dim dataReader As SqlDataReader
         dataReader = _bd.obtenerDatos(sql, New SqlParameter("@tipo", _tipo))
+        If IsNothing(dataReader) Then Exit Function
 
         If dataReader.Read() Then
             _isondatabase = True
@@ -102,6 +104,7 @@ Public Class Analisis
         sql += "WHERE descripcion = @nombre"
         Dim dataReader As SqlDataReader
         dataReader = _bd.obtenerDatos(sql, New SqlParameter("@nombre", If(nombre, "")))
+        If IsNothing(dataReader) Then Exit Function
 
         If dataReader.Read() Then
 
@@ -139,9 +142,8 @@ Public Class Analisis
             sql += "         ,@ctacontable"
             sql += " )"
         End If
-        _bd.EjecutarSQL(sql, New SqlParameter("@tipo", _tipo), New SqlParameter("@codana", _codana), New SqlParameter("@nomana", If(_nomana, "")), New SqlParameter("@ctacontable", _ctacontable))
-        _isondatabase = True
-        Grabar = True
+        Grabar = _bd.EjecutarSQL(sql, New SqlParameter("@tipo", _tipo), New SqlParameter("@codana", _codana), New SqlParameter("@nomana", If(_nomana, "")), New SqlParameter("@ctacontable", If(_ctacontable, "")))
+        If Grabar Then _isondatabase = True
     End Function
 
     Public Function GrabarTipo(Optional ByVal sincod As Boolean = False) As Boolean
@@ -159,9 +161,8 @@ Public Class Analisis
             sql += "         ,@nomana"
             sql += " )"
         End If
-        _bd.EjecutarSQL(sql, New SqlParameter("@tipo", _tipo), New SqlParameter("@nomana", If(_nomana, "")))
-        _isondatabase = True
-        GrabarTipo = True
+        GrabarTipo = _bd.EjecutarSQL(sql, New SqlParameter("@tipo", _tipo), New SqlParameter("@nomana", If(_nomana, "")))
+        If GrabarTipo Then _isondatabase = True
     End Function
 
     Public Function Uso() As String
@@ -215,6 +216,7 @@ Public Class Analisis
 
         Dim dataReader As SqlDataReader
         dataReader = _bd.obtenerDatos(sql, New SqlParameter("@rut", rutempresa))
+        If IsNothing(dataReader) Then Exit Function
 
         If dataReader.Read() Then
             If Not IsDBNull(dataReader("empresa")) Then

@@ -54,6 +54,7 @@ Public Class Bancos
 
         Dim dataReader As SqlDataReader
         dataReader = _bd.obtenerDatos(sql, New SqlParameter("@codban", _codban))
+        If IsNothing(dataReader) Then Exit Function
 
         If dataReader.Read() Then
             _isondatabase = True
@@ -80,10 +81,9 @@ Public Class Bancos
             sql += " )"
         End If
         ' A null name or SBIF code is stored as an empty string, while the code is sent as set.
-        _bd.EjecutarSQL(sql, New SqlParameter("@codban", _codban), New SqlParameter("@nomban", If(_nomban, "")), New SqlParameter("@codsbif", If(_codsbif, "")))
-        ' Always returns True and marks the row as stored, so a second Grabar on the same instance
-        ' issues an UPDATE.
-        _isondatabase = True
-        Grabar = True
+        Grabar = _bd.EjecutarSQL(sql, New SqlParameter("@codban", _codban), New SqlParameter("@nomban", If(_nomban, "")), New SqlParameter("@codsbif", If(_codsbif, "")))
+        ' A successful save marks the row as stored, so a second Grabar on the same instance issues
+        ' an UPDATE.
+        If Grabar Then _isondatabase = True
     End Function
 End Class

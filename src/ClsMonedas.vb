@@ -130,6 +130,7 @@ Public Class ClsMonedas
 
         Dim rs As SqlDataReader
         rs = _bd.obtenerDatos(sql)
+        If IsNothing(rs) Then Return False
         If rs.Read() Then
             _isondatabase = True
             ret = True
@@ -139,8 +140,8 @@ Public Class ClsMonedas
     End Function
 
     ''' <summary>
-    ''' Updates when the last read found the row, otherwise inserts. Always returns True; errors
-    ''' surface only as exceptions from EjecutarSQL.
+    ''' Updates when the last read found the row, otherwise inserts. Returns False when the
+    ''' statement fails.
     ''' </summary>
     Public Function Grabar() As Boolean
         If _isondatabase Then
@@ -152,7 +153,7 @@ Public Class ClsMonedas
             sql = sql & "       ,sigmon = '" & Replace(_sigmon, "'", "''") & "'"
             sql = sql & "       ,mandec = '" & Replace(_mandec, "'", "''") & "'"
             sql = sql & " WHERE  codmon = " & Numero(_codmon)
-            _bd.EjecutarSQL(sql)
+            Grabar = _bd.EjecutarSQL(sql)
         Else
             Dim sql As String
             sql = " INSERT INTO conMonedas (codmon "
@@ -166,12 +167,12 @@ Public Class ClsMonedas
             sql = sql & "         ,'" & Replace(_mandec, "'", "''") & "'"
             sql = sql & " )"
 
-            _bd.EjecutarSQL(sql)
+            Grabar = _bd.EjecutarSQL(sql)
         End If
-        ' After an insert the row exists, so a second Grabar on the same object updates instead of
-        ' inserting again.
-        _isondatabase = True
-        Return True
+        ' After a successful insert the row exists, so a second Grabar on the same object updates
+        ' instead of inserting again.
+        If Grabar Then _isondatabase = True
+        Return Grabar
     End Function
 
     ''' <summary>
@@ -190,7 +191,7 @@ Public Class ClsMonedas
             ' fecpar is matched as text, so the update finds the row only if the string converts
             ' to the stored date.
             sql = sql & " AND  fecpar = '" & Replace(_fecpar, "'", "''") & "'"
-            _bd.EjecutarSQL(sql)
+            GrabarParidad = _bd.EjecutarSQL(sql)
         Else
             Dim sql As String
             sql = " INSERT INTO conParidades (codmon "
@@ -210,10 +211,10 @@ Public Class ClsMonedas
             sql = sql & "         , GETDATE()"
             sql = sql & " )"
 
-            _bd.EjecutarSQL(sql)
+            GrabarParidad = _bd.EjecutarSQL(sql)
         End If
-        _isondatabase = True
-        Return True
+        If GrabarParidad Then _isondatabase = True
+        Return GrabarParidad
     End Function
 
 
@@ -222,17 +223,16 @@ Public Class ClsMonedas
         If _isondatabase Then
             Dim sql As String
             Dim rpta As String
-            ' Nothing is deleted unless the user answers Yes. The method returns True only in that
-            ' case.
+            ' Nothing is deleted unless the user answers Yes. The method returns True only when the
+            ' row is deleted, and then a later Grabar inserts it again.
             rpta = MsgBox("Está Seguro ?", MsgBoxStyle.YesNo, "Confirmación")
             If rpta = vbYes Then
                 sql = " DELETE conMonedas "
                 sql = sql & " WHERE  codmon = " & Numero(_codmon)
 
-                _bd.EjecutarSQL(sql)
-                ret = True
+                ret = _bd.EjecutarSQL(sql)
             End If
-            _isondatabase = True
+            _isondatabase = Not ret
         End If
         Return ret
     End Function
@@ -279,6 +279,7 @@ Public Class ClsMonedas
 
         Dim rs As SqlDataReader
         rs = _bd.obtenerDatos(sql)
+        If IsNothing(rs) Then Return False
         If rs.Read() Then
             _isondatabase = True
             ret = True
@@ -314,7 +315,7 @@ Public Class ClsMonedas
             sql += " WHERE  codmon = " & Numero(_codmon)
             sql += " AND  año = " & Numero(_año)
             sql += " AND  dia = " & Numero(_dia)
-            _bd.EjecutarSQL(sql)
+            GuardarParidad = _bd.EjecutarSQL(sql)
         Else
             Dim sql As String
             sql = " INSERT INTO VenParidades (codmon "
@@ -358,10 +359,10 @@ Public Class ClsMonedas
             sql += "         , GETDATE()"
             sql += " )"
 
-            _bd.EjecutarSQL(sql)
+            GuardarParidad = _bd.EjecutarSQL(sql)
         End If
-        _isondatabase = True
-        Return True
+        If GuardarParidad Then _isondatabase = True
+        Return GuardarParidad
     End Function
 
     ''' <summary>

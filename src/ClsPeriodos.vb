@@ -163,6 +163,7 @@ Public Class ClsPeriodos
         sql = " SELECT * FROM VenPeriodos WHERE año = " & Numero(Me._año)
         Dim rs As SqlDataReader
         rs = _bd.obtenerDatos(sql)
+        If IsNothing(rs) Then Return False
         If rs.Read() Then
             _isondatabase = True
             ret = True
@@ -173,7 +174,7 @@ Public Class ClsPeriodos
 
 
     ''' <summary>
-    ''' Always returns True; failures surface only as exceptions from EjecutarSQL.
+    ''' Returns False when the statement fails.
     ''' </summary>
     Public Function GrabarPeriodo() As Boolean
         If _isondatabase Then
@@ -197,11 +198,12 @@ Public Class ClsPeriodos
             sql += ",          mes12 = " & IIf(_mes12, "1", "0")
 
             sql = sql & ",          logmod = '" & login_id & "'"
-            ' Dates are sent as the current culture's short date text with no time part.
-            sql = sql & ",          fecmod = '" & Now.ToShortDateString & "'"
+            ' Dates are sent as yyyyMMdd text with no time part, which the server reads the same in
+            ' every language and date format.
+            sql = sql & ",          fecmod = '" & Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
 
             sql = sql & " WHERE año = " & Numero(_año)
-            _bd.EjecutarSQL(sql)
+            GrabarPeriodo = _bd.EjecutarSQL(sql)
         Else
             Dim sql As String
             sql = " INSERT INTO VenPeriodos ( "
@@ -239,16 +241,16 @@ Public Class ClsPeriodos
             sql += "         ," & IIf(_mes11, "1", "0")
             sql += "         ," & IIf(_mes12, "1", "0")
             sql += ",          '" & login_id & "'"
-            sql += ",          '" & Now.ToShortDateString & "'"
+            sql += ",          '" & Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
             sql += ",          '" & login_id & "'"
-            sql += ",          '" & Now.ToShortDateString & "'"
+            sql += ",          '" & Now.ToString("yyyyMMdd", CultureInfo.InvariantCulture) & "'"
             sql += " )"
 
-            _bd.EjecutarSQL(sql)
+            GrabarPeriodo = _bd.EjecutarSQL(sql)
         End If
-        ' After an insert the year exists, so the next save on this object updates.
-        _isondatabase = True
-        Return True
+        ' After a successful insert the year exists, so the next save on this object updates.
+        If GrabarPeriodo Then _isondatabase = True
+        Return GrabarPeriodo
     End Function
 
     ''' <summary>

@@ -6,7 +6,7 @@ Imports System.Data.SqlClient
 Public Class ClsPlandeCuentas
     Private _bd As BD
     ''' <summary>
-    ''' True when the last lookup found the row or the last save ran. Grabar and Grabar_IFRS send an
+    ''' True when the last lookup found the row or a save succeeded. Grabar and Grabar_IFRS send an
     ''' UPDATE when it is True and an INSERT when it is False, so call Leer or Leer_IFRS before
     ''' saving a row that already exists.
     ''' </summary>
@@ -22,10 +22,10 @@ Public Class ClsPlandeCuentas
     Dim _tipoAnalisis As Integer
     Dim _ifrs, _clasForm1847, _codForm22 As String
     ''' <summary>
-    ''' These fields are plain Integer behind Integer? properties. The getters therefore always
-    ''' return a value (0 when never set), and the SQL always gets a number, never NULL.
+    ''' These fields start at 0, so a property never set is saved as 0, and one set to Nothing is
+    ''' saved as NULL.
     ''' </summary>
-    Dim _naturaleza, _clase, _subclase, _imputacion As Integer
+    Dim _naturaleza As Integer? = 0, _clase As Integer? = 0, _subclase As Integer? = 0, _imputacion As Integer? = 0
     Dim _loging As String
     Dim _fecing As Date
     Dim _logmod As String
@@ -237,6 +237,7 @@ Public Class ClsPlandeCuentas
         strSQL = strSQL & " WHERE cuenta  = '" & Replace(_cuenta, "'", "''") & "'"
         strSQL = strSQL & " AND   periodo = " & _periodo.ToString
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Exit Function
         If exec.Read Then
             Leer = True
             _isondatabase = True
@@ -255,6 +256,7 @@ Public Class ClsPlandeCuentas
         strSQL = strSQL & "     cuenta = '" & Replace(_cuenta, "'", "''") & "'"
         strSQL = strSQL & " AND periodo = " & _periodo.ToString
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Exit Function
         If exec.Read Then
             Leer_IFRS = True
             _isondatabase = True
@@ -286,16 +288,15 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & "  ,[Ifrs] = '" & Replace(_ifrs, "'", "''") & "'"
             strSQL = strSQL & "  ,[ClasForm1847] = '" & Replace(_clasForm1847, "'", "''") & "'"
             strSQL = strSQL & "  ,[CodForm22] = '" & Replace(Me.CodForm22, "'", "''") & "'"
-            strSQL = strSQL & "  ,[Naturaleza] = " & CStr(_naturaleza)
-            strSQL = strSQL & "  ,[Clase] = " & CStr(_clase)
-            strSQL = strSQL & "  ,[Subclase] = " & CStr(_subclase)
-            strSQL = strSQL & "  ,[Imputacion] = " & CStr(_imputacion)
-            ' An update writes the fixed value 'admin' into both user columns and leaves fecing as
-            ' stored. Only fecmod takes the server time.
-            strSQL = strSQL & "  ,[loging] = 'admin'"
-            strSQL = strSQL & "  ,[logmod] = 'admin'"
+            strSQL = strSQL & "  ,[Naturaleza] = " & Nulo(_naturaleza)
+            strSQL = strSQL & "  ,[Clase] = " & Nulo(_clase)
+            strSQL = strSQL & "  ,[Subclase] = " & Nulo(_subclase)
+            strSQL = strSQL & "  ,[Imputacion] = " & Nulo(_imputacion)
+            ' An update leaves loging and fecing as stored and writes Logmod, as the insert does.
+            ' Only fecmod takes the server time.
+            strSQL = strSQL & "  ,[logmod] = '" & Replace(_logmod, "'", "''") & "'"
             strSQL = strSQL & "  ,[fecmod] =getdate()"
-            strSQL = strSQL & "    WHERE cuenta = '" & CStr(CDbl(_cuenta)) & "'"
+            strSQL = strSQL & "    WHERE cuenta = '" & Replace(_cuenta, "'", "''") & "'"
             strSQL = strSQL & "    AND periodo= " & CStr(_periodo)
         Else
             strSQL = " INSERT INTO [conPlanIFRS]"
@@ -332,10 +333,10 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & " ,'" & Replace(_ifrs, "'", "''") & "'"
             strSQL = strSQL & " ,'" & Replace(_clasForm1847, "'", "''") & "'"
             strSQL = strSQL & " ,'" & Replace(_codForm22, "'", "''") & "'"
-            strSQL = strSQL & " ," & _naturaleza.ToString
-            strSQL = strSQL & " ," & _clase.ToString
-            strSQL = strSQL & " ," & _subclase.ToString
-            strSQL = strSQL & " ," & _imputacion.ToString
+            strSQL = strSQL & " ," & Nulo(_naturaleza)
+            strSQL = strSQL & " ," & Nulo(_clase)
+            strSQL = strSQL & " ," & Nulo(_subclase)
+            strSQL = strSQL & " ," & Nulo(_imputacion)
             ' On insert the user columns come from Loging and Logmod, and both dates come from the
             ' server's getdate().
             strSQL = strSQL & " ,'" & Replace(_loging, "'", "''") & "'"
@@ -344,16 +345,16 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & " ,getdate()"
             strSQL = strSQL & ")"
         End If
-        ' The flag turns True after the statement, so a second save of the same object updates.
-        ' The EjecutarSQL result is not used, and the method always returns True.
-        Me._bd.EjecutarSQL(strSQL)
-        _isondatabase = True
-        Return True
+        ' The flag turns True after a successful statement, so a second save of the same object
+        ' updates. The method returns False when the statement fails.
+        Grabar_IFRS = Me._bd.EjecutarSQL(strSQL)
+        If Grabar_IFRS Then _isondatabase = True
+        Return Grabar_IFRS
     End Function
 
     ''' <summary>
     ''' Saves to conPlanCuentas, choosing UPDATE or INSERT from the flag set by the last lookup or
-    ''' save.
+    ''' successful save. Returns False when the statement fails.
     ''' </summary>
     Public Function Grabar() As Boolean
 
@@ -375,16 +376,16 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & "  ,[Ifrs] = '" & Replace(_ifrs, "'", "''") & "'"
             strSQL = strSQL & "  ,[ClasForm1847] = '" & Replace(_clasForm1847, "'", "''") & "'"
             strSQL = strSQL & "  ,[CodForm22] = '" & Replace(Me.CodForm22, "'", "''") & "'"
-            strSQL = strSQL & "  ,[Naturaleza] = " & CStr(_naturaleza)
-            strSQL = strSQL & "  ,[Clase] = " & CStr(_clase)
-            strSQL = strSQL & "  ,[Subclase] = " & CStr(_subclase)
-            strSQL = strSQL & "  ,[Imputacion] = " & CStr(_imputacion)
-            strSQL = strSQL & "  ,[loging] = 'admin'"
-            strSQL = strSQL & "  ,[logmod] = 'admin'"
+            strSQL = strSQL & "  ,[Naturaleza] = " & Nulo(_naturaleza)
+            strSQL = strSQL & "  ,[Clase] = " & Nulo(_clase)
+            strSQL = strSQL & "  ,[Subclase] = " & Nulo(_subclase)
+            strSQL = strSQL & "  ,[Imputacion] = " & Nulo(_imputacion)
+            ' loging stays as stored; logmod takes login_id, as the insert does.
+            strSQL = strSQL & "  ,[logmod] = '" & Replace(login_id, "'", "''") & "'"
             strSQL = strSQL & "  ,[fecmod] =getdate()"
             strSQL = strSQL & "    WHERE cuenta = '" & Replace(_cuenta, "'", "''") & "'"
             strSQL = strSQL & "    AND periodo= " & CStr(_periodo)
-            Me._bd.EjecutarSQL(strSQL)
+            Grabar = Me._bd.EjecutarSQL(strSQL)
         Else
             Dim strSQL As String
             strSQL = " INSERT INTO [conPlanCuentas]"
@@ -423,20 +424,20 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & " ,'" & Replace(_ifrs, "'", "''") & "'"
             strSQL = strSQL & " ,'" & Replace(_clasForm1847, "'", "''") & "'"
             strSQL = strSQL & " ,'" & Replace(_codForm22, "'", "''") & "'"
-            strSQL = strSQL & " ," & _naturaleza.ToString
-            strSQL = strSQL & " ," & _clase.ToString
-            strSQL = strSQL & " ," & _subclase.ToString
-            strSQL = strSQL & " ," & _imputacion.ToString
+            strSQL = strSQL & " ," & Nulo(_naturaleza)
+            strSQL = strSQL & " ," & Nulo(_clase)
+            strSQL = strSQL & " ," & Nulo(_subclase)
+            strSQL = strSQL & " ," & Nulo(_imputacion)
             ' On insert both user columns take login_id, not the Loging or Logmod properties.
             strSQL = strSQL & " ,'" & Replace(login_id, "'", "''") & "'"
             strSQL = strSQL & " ,getdate()"
             strSQL = strSQL & " ,'" & Replace(login_id, "'", "''") & "'"
             strSQL = strSQL & " ,getdate()"
             strSQL = strSQL & ")"
-            Me._bd.EjecutarSQL(strSQL)
+            Grabar = Me._bd.EjecutarSQL(strSQL)
         End If
-        Me._isondatabase = True
-        Return True
+        If Grabar Then Me._isondatabase = True
+        Return Grabar
 
     End Function
 
@@ -460,8 +461,8 @@ Public Class ClsPlandeCuentas
         Borrar = _bd.EjecutarSQL(strSQL)
     End Function
     ''' <summary>
-    ''' Has no periodo filter, so the account is removed from every period of conPlanIFRS. Always
-    ''' returns True.
+    ''' Has no periodo filter, so the account is removed from every period of conPlanIFRS. Returns
+    ''' what EjecutarSQL returns.
     ''' </summary>
     Public Function Borrar_IFRS() As Boolean
         Borrar_IFRS = False
@@ -469,8 +470,7 @@ Public Class ClsPlandeCuentas
         strSQL = " DELETE conPlanIFRS "
         strSQL = strSQL & " WHERE  cuenta = '" & Replace(_cuenta, "'", "''") & "'"
 
-        Me._bd.EjecutarSQL(strSQL)
-        Borrar_IFRS = True
+        Borrar_IFRS = Me._bd.EjecutarSQL(strSQL)
     End Function
 
     ''' <summary>
@@ -531,6 +531,7 @@ Public Class ClsPlandeCuentas
         End If
 
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Exit Function
         ' An ungrouped COUNT returns one row. The flag turns True only on a positive count; a zero
         ' count leaves it as it was.
         If exec.HasRows Then
@@ -551,6 +552,13 @@ Public Class ClsPlandeCuentas
     ''' filtered on is the Periodo property, not the argument. tipo 1 checks the local chart and
     ''' anything else the IFRS chart.
     ''' </summary>
+    ''' <summary>
+    ''' The value as SQL: the number, or NULL when it has none.
+    ''' </summary>
+    Private Shared Function Nulo(ByVal valor As Integer?) As String
+        Return If(valor.HasValue, valor.Value.ToString, "NULL")
+    End Function
+
     Public Function Existen(ByVal periodo As Integer, ByVal tipo As Integer) As Boolean
         Existen = False
         Dim strSQL As String
@@ -573,6 +581,7 @@ Public Class ClsPlandeCuentas
         End If
 
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Exit Function
         If exec.HasRows Then
             Existen = True
         Else

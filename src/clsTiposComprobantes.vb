@@ -62,6 +62,7 @@ Public Class ClsTiposComprobantes
         strSQL = " SELECT * FROM conTipoComprobante "
         strSQL = strSQL & "WHERE codigo = '" & Replace(Me._codigo, "'", "''") & "'"
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Return func
 
         If exec.Read Then
             func = True
@@ -91,16 +92,15 @@ Public Class ClsTiposComprobantes
             strSQL = strSQL & ")"
         End If
 
-        ' The flag is not set after an insert, so a second Grabar without Leer inserts again.
-        Me._bd.EjecutarSQL(strSQL)
-        func = True
+        ' The flag is set after a successful save, so a second Grabar updates the row it inserted.
+        func = Me._bd.EjecutarSQL(strSQL)
+        If func Then _isondatabase = True
 
         Return func
     End Function
 
     ''' <summary>
-    ''' codigo is compared here as an unquoted number, while Leer and Grabar quote it. Returns True
-    ''' once EjecutarSQL returns.
+    ''' codigo is quoted, as in Leer and Grabar. Returns what EjecutarSQL returns.
     ''' </summary>
     Public Function Borrar(ByRef codigo As Integer) As Boolean
 
@@ -108,9 +108,8 @@ Public Class ClsTiposComprobantes
 
         Dim strSQL As String
         strSQL = " DELETE conTipoComprobante "
-        strSQL = strSQL & " WHERE  codigo = " & codigo.ToString
-        Me._bd.EjecutarSQL(strSQL)
-        Borrar = True
+        strSQL = strSQL & " WHERE  codigo = '" & codigo.ToString & "'"
+        Borrar = Me._bd.EjecutarSQL(strSQL)
 
         Return Borrar
 

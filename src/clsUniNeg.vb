@@ -54,10 +54,13 @@ Public Class ClsUniNeg
         strSQL = strSQL & "WHERE idunineg = '" & Replace(Me._codcen, "'", "''") & "'"
 
         Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(exec) Then Return func
 
         If exec.Read Then
             _isondatabase = True
             func = True
+            ' A description the caller has not set is taken from the row, so Grabar keeps it.
+            If Me._nomcen Is Nothing AndAlso Not IsDBNull(exec("descripcion")) Then Me._nomcen = exec("descripcion")
         End If
         exec.Close()
 
@@ -81,10 +84,10 @@ Public Class ClsUniNeg
             strSQL = strSQL & " )"
         End If
 
-        Me._bd.EjecutarSQL(strSQL)
+        Dim func As Boolean = Me._bd.EjecutarSQL(strSQL)
         ' Setting the flag makes a repeated Grabar update the row it just inserted.
-        _isondatabase = True
-        Return True
+        If func Then _isondatabase = True
+        Return func
 
     End Function
 
@@ -100,10 +103,9 @@ Public Class ClsUniNeg
             Dim strSQL As String
             strSQL = " DELETE conUnidadNegocio "
             strSQL = strSQL & " WHERE  idunineg = '" & Replace(Me._codcen, "'", "''") & "'"
-            Me._bd.EjecutarSQL(strSQL)
-            Borrar = True
+            Borrar = Me._bd.EjecutarSQL(strSQL)
         End If
-        _isondatabase = True
+        If Borrar Then _isondatabase = False
 
         Return Borrar
 

@@ -51,7 +51,9 @@ Public Class ClasesTests
         Ejecutar("INSERT INTO conComprobantes (tipo, numero, fecha, linea, cuenta, item) VALUES (1, 100, '2024-03-15', 1, '1101001', 4)",
                  "INSERT INTO conPlanCuentas (periodo, cuenta, Ifrs) VALUES (2024, '1101001', '1101')")
 
-        Assert.True(New ClsItem(StrCon) With {.coditem = "4"}.Uso())
+        Dim item As New ClsItem(StrCon) With {.coditem = "4"}
+        Assert.True(item.Uso())
+        Assert.Empty(BaseDePrueba.Cuadros(Sub() Assert.True(item.Uso())))
         Assert.False(New ClsItem(StrCon) With {.coditem = "5"}.Uso())
         Dim cuenta As New ClsPlandeCuentas(StrCon) With {.Cuenta = "1101001", .Periodo = 2024}
         Assert.True(cuenta.Uso(1))
@@ -105,6 +107,7 @@ Public Class ClasesTests
                  "INSERT INTO conComprobantes (tipo, numero, fecha, linea) VALUES (1, 100, '2024-03-15', 1)",
                  "INSERT INTO conComprobantes (tipo, numero, fecha, linea) VALUES (1, 100, '2024-03-15', 2)",
                  "INSERT INTO conComprobantes (tipo, numero, fecha, linea) VALUES (1, 101, '2024-03-16', 1)",
+                 "INSERT INTO conComprobantes (tipo, numero, fecha, linea) VALUES (1, 100, '2023-03-15', 1)",
                  "INSERT INTO ConMonedas (codmon, nommon) VALUES (1, 'Dólar')",
                  "INSERT INTO ConMonedas (codmon, nommon) VALUES (2, 'Euro')")
 
@@ -113,14 +116,15 @@ Public Class ClasesTests
         Assert.Equal("1" & vbLf & "2", _base.Filas("SELECT idunineg FROM conUnidadNegocio ORDER BY 1"))
         unidad.Leer()
         Assert.True(unidad.Borrar())
+        Assert.False(unidad.Borrar())
         Assert.Equal("2", _base.Filas("SELECT idunineg FROM conUnidadNegocio"))
 
         Assert.True(New ClsTiposComprobantes(StrCon).Borrar(1))
         Assert.Equal("2", _base.Filas("SELECT codigo FROM conTipoComprobante"))
-        Assert.True(New ClsContactos(StrCon) With {.rutcte = "76123456", .codsuc = "1"}.Borrar())
-        Assert.Equal("2|1", _base.Filas("SELECT codsuc, codcon FROM conContactos"))
-        Assert.True(New ClsComprobante(StrCon) With {.tipo = "1", .numero = "100"}.Borrar())
-        Assert.Equal("101", _base.Filas("SELECT numero FROM conComprobantes"))
+        Assert.True(New ClsContactos(StrCon) With {.rutcte = "76123456", .codsuc = "1", .codcon = "1"}.Borrar())
+        Assert.Equal("1|2" & vbLf & "2|1", _base.Filas("SELECT codsuc, codcon FROM conContactos ORDER BY 1, 2"))
+        Assert.True(New ClsComprobante(StrCon) With {.tipo = "1", .numero = "100", .fecha = "2024-03-15"}.Borrar())
+        Assert.Equal("2023-03-15" & vbLf & "2024-03-16", _base.Filas("SELECT fecha FROM conComprobantes ORDER BY 1"))
 
         Dim moneda As New ClsMonedas(StrCon) With {.codmon = "1"}
         moneda.Leer()
@@ -128,6 +132,50 @@ Public Class ClasesTests
         Assert.Equal({"Confirmación"}, BaseDePrueba.Cuadros(Sub() borrada = moneda.Borrar()))
         Assert.True(borrada)
         Assert.Equal("2", _base.Filas("SELECT codmon FROM ConMonedas"))
+        moneda.nommon = "Dólar"
+        Assert.True(moneda.Grabar())
+        Assert.Equal("1" & vbLf & "2", _base.Filas("SELECT codmon FROM ConMonedas ORDER BY 1"))
+    End Sub
+
+    ' A save answers whether the database took it, and keeps what the caller did not change.
+    <Fact>
+    Public Sub GrabarDiceSiGuardoYConservaLoQueNoCambia()
+        _base.Conectar("grabar")
+        Ejecutar("INSERT INTO conUnidadNegocio (idunineg, descripcion) VALUES (1, 'Casa Matriz')")
+        Dim contacto As New ClsContactos(StrCon) With {.rutcte = "76123456", .codsuc = "1", .codcon = "1", .dircon = "Calle Uno 1"}
+        Dim grabados As New List(Of Boolean)
+        Dim cuadros As List(Of String) = BaseDePrueba.Cuadros(
+            Sub()
+                grabados.Add(New Analisis(StrCon) With {.tipo = "1", .codana = "10", .nomana = "Ventas"}.Grabar())
+                grabados.Add(New Analisis(StrCon) With {.tipo = "1", .codana = "10"}.Grabar())
+                grabados.Add(New Analisis(StrCon) With {.tipo = "1", .nomana = "Centros"}.GrabarTipo())
+                grabados.Add(New Analisis(StrCon) With {.tipo = "1"}.GrabarTipo())
+                grabados.Add(contacto.Grabar())
+                contacto.dircon = "Calle Dos 2"
+                grabados.Add(contacto.Grabar())
+                grabados.Add(New ClsContactos(StrCon) With {.rutcte = "76123456", .codsuc = "1", .codcon = "1"}.Grabar())
+            End Sub)
+        Assert.Equal({True, False, True, False, True, True, False}, grabados)
+        Assert.Equal(3, cuadros.Count)
+
+        Dim unidad As New ClsUniNeg(StrCon) With {.codcen = "1"}
+        unidad.Leer()
+        Assert.True(unidad.Grabar())
+        Assert.True(New ClsPlandeCuentas(StrCon) With {.Periodo = 2024, .Cuenta = "1101", .Naturaleza = Nothing}.Grabar())
+
+        Assert.Equal("1|10|Ventas|", _base.Filas("SELECT tipoAnalisis, codigoAnalisis, descripcion, ctacontable FROM ConAnalisis"))
+        Assert.Equal("Calle Dos 2", _base.Filas("SELECT dircon FROM conContactos"))
+        Assert.Equal("Casa Matriz", _base.Filas("SELECT descripcion FROM conUnidadNegocio"))
+        Assert.Equal("|0", _base.Filas("SELECT Naturaleza, Clase FROM conPlanCuentas"))
+    End Sub
+
+    <Fact>
+    Public Sub LasLecturasSinConexionDevuelvenFalse()
+        Dim analisis As New Analisis("Data Source=localhost,1;Initial Catalog=nada;User ID=prueba;Password=clave;Connect Timeout=5")
+        Dim leidos As New List(Of Boolean)
+        Dim cuadros As List(Of String) = BaseDePrueba.Cuadros(Sub() leidos.AddRange({analisis.Leer(), analisis.LeerTipo(), analisis.LeerNombre("Ventas"), analisis.LeerEmpresa()}))
+        Assert.Equal({False, False, False, False}, leidos)
+        Assert.Equal(4, cuadros.Count)
     End Sub
 
     <Fact>
