@@ -274,6 +274,7 @@ Public Class ClsContactos
         sql += " AND   codcon = " & _codcon
 
         Borrar = _bd.EjecutarSQL(sql)
+        If Borrar Then _isondatabase = False
     End Function
 
 

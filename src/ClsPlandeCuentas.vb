@@ -443,7 +443,8 @@ Public Class ClsPlandeCuentas
 
     ''' <summary>
     ''' tipo 1 deletes from the local chart and any other value deletes from the IFRS chart, for
-    ''' this cuenta and periodo only. Returns what EjecutarSQL returns. The flag is left unchanged.
+    ''' this cuenta and periodo only. Returns what EjecutarSQL returns. A delete that ran clears the
+    ''' flag, so a later save inserts.
     ''' </summary>
     Public Function Borrar(ByVal tipo As Integer) As Boolean
         Borrar = False
@@ -459,6 +460,7 @@ Public Class ClsPlandeCuentas
         End If
 
         Borrar = _bd.EjecutarSQL(strSQL)
+        If Borrar Then _isondatabase = False
     End Function
     ''' <summary>
     ''' Has no periodo filter, so the account is removed from every period of conPlanIFRS. Returns
