@@ -17,9 +17,7 @@ Public Class ClsTiposComprobantes
 
     Public Property codigo() As String
         Get
-            Dim tot As String
-            tot = Me._codigo
-            Return tot
+            Return Me._codigo
         End Get
         Set(ByVal value As String)
             Me._codigo = value
@@ -27,9 +25,7 @@ Public Class ClsTiposComprobantes
     End Property
     Public Property codsbif() As String
         Get
-            Dim tot As String
-            tot = Me._codsbif
-            Return tot
+            Return Me._codsbif
         End Get
         Set(ByVal value As String)
             Me._codsbif = value
@@ -37,9 +33,7 @@ Public Class ClsTiposComprobantes
     End Property
     Public Property descripcion() As String
         Get
-            Dim tot As String
-            tot = Me._descripcion
-            Return tot
+            Return Me._descripcion
         End Get
 
         Set(ByVal value As String)

@@ -15,9 +15,7 @@ Public Class ClsUniNeg
     End Sub
     Public Property codcen() As String
         Get
-            Dim tot As String
-            tot = Me._codcen
-            Return tot
+            Return Me._codcen
         End Get
         Set(ByVal value As String)
             Me._codcen = value
@@ -25,9 +23,7 @@ Public Class ClsUniNeg
     End Property
     Public Property nomcen() As String
         Get
-            Dim tot As String
-            tot = Me._nomcen
-            Return tot
+            Return Me._nomcen
         End Get
         Set(ByVal value As String)
             Me._nomcen = value
@@ -35,9 +31,7 @@ Public Class ClsUniNeg
     End Property
     Public Property coment() As String
         Get
-            Dim tot As String
-            tot = Me._coment
-            Return tot
+            Return Me._coment
         End Get
         Set(ByVal value As String)
             Me._coment = value
