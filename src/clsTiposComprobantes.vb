@@ -50,7 +50,6 @@ Public Class ClsTiposComprobantes
 
         _isondatabase = False
         Dim func As Boolean = False
-        func = False
 
         Dim strSQL As String
         strSQL = " SELECT * FROM conTipoComprobante "
@@ -69,7 +68,6 @@ Public Class ClsTiposComprobantes
     Public Function Grabar() As Boolean
 
         Dim func As Boolean = False
-        func = False
         Dim strSQL As String
 
         ' An update changes only descripcion. codigo is the key and is never rewritten.
