@@ -107,17 +107,14 @@ Public Class ClsUniNeg
 
     ''' <summary>
     ''' Returns one "* " line ending in CRLF for each system that still uses the unit, or an empty
-    ''' string when none does or no reader comes back. Uso first holds the command text, then the
-    ''' result.
+    ''' string when none does or no reader comes back.
     ''' </summary>
     Public Function Uso() As String
         ' The procedure receives the code with a leading zero, e.g. codcen 12 is sent as '012'.
-        Uso = "exec sp_conUnidadNegocio_uso '0" & Replace(_codcen, "'", "''") & "'"
-        Dim rs As SqlDataReader = Me._bd.obtenerDatos(Uso)
+        Dim strSQL As String = "exec sp_conUnidadNegocio_uso '0" & Replace(_codcen, "'", "''") & "'"
+        Dim rs As SqlDataReader = Me._bd.obtenerDatos(strSQL)
         Dim resp As String = ""
-        If IsNothing(rs) Then
-
-        Else
+        If Not IsNothing(rs) Then
             If rs.HasRows Then
                 If rs.Read Then
                     ' TOTVEN, TOTCOT and TOTINV must exist in the procedure's first result set. A
