@@ -250,8 +250,7 @@ Public Class ClsMonedas
         Dim rs As SqlDataReader
         rs = _bd.obtenerDatos(sql)
         Dim msg As String = ""
-        If IsNothing(rs) Then
-        Else
+        If Not IsNothing(rs) Then
             If rs.HasRows Then
                 If rs.Read Then
                     ' CInt throws if a count column comes back NULL.
