@@ -274,7 +274,6 @@ Public Class ClsComprobante
     End Function
     Public Function GrabarComprobante() As Boolean
         Dim sql As String
-        Dim data As Boolean = True
 
         sql = "sp_conComprobante_Ins @tipo"
         sql += ", @clasificacion"
@@ -305,18 +304,17 @@ Public Class ClsComprobante
         sql += ", @loging"
         sql += ", 'MIG'"
 
-        data = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@tipo", _tipo), New SqlClient.SqlParameter("@clasificacion", _clasificacion),
-                               New SqlClient.SqlParameter("@numero", _numero), New SqlClient.SqlParameter("@fecha", If(_fecha, "")),
-                               New SqlClient.SqlParameter("@glosa", _glosa.ToUpper.Trim), New SqlClient.SqlParameter("@linea", _linea),
-                               New SqlClient.SqlParameter("@cuenta", _cuenta), New SqlClient.SqlParameter("@debe", "0" & _debe.Replace(",", ".")),
-                               New SqlClient.SqlParameter("@haber", "0" & _haber.Replace(",", ".")), New SqlClient.SqlParameter("@glosa_linea", _glosa_linea.ToUpper.Trim),
-                               New SqlClient.SqlParameter("@ctacte", _ctacte.Replace(".", "")), New SqlClient.SqlParameter("@item", IIf(IsNothing(_item), 0, _item)),
-                               New SqlClient.SqlParameter("@tipo_docto", IIf(IsNothing(_tipo_docto), 0, _tipo_docto)), New SqlClient.SqlParameter("@num_docto", IIf(IsNothing(_num_docto), 0, _num_docto)),
-                               New SqlClient.SqlParameter("@vencimiento", If(_vencimiento, "")), New SqlClient.SqlParameter("@analisis", IIf(IsNothing(_analisis), 0, _analisis)),
-                               New SqlClient.SqlParameter("@uni_negocio", IIf(IsNothing(_uni_negocio), 0, _uni_negocio)), New SqlClient.SqlParameter("@moneda", IIf(IsNothing(_moneda), 0, _moneda)),
-                               New SqlClient.SqlParameter("@tasa_cambio", If(IsNothing(_tasa_cambio), "0", _tasa_cambio.Replace(",", "."))),
-                               New SqlClient.SqlParameter("@grupo", "0" & _grupo), New SqlClient.SqlParameter("@flujo", "0" & _flujo), New SqlClient.SqlParameter("@loging", If(login_id, "")))
-        GrabarComprobante = data
+        GrabarComprobante = _bd.EjecutarSQL(sql, New SqlClient.SqlParameter("@tipo", _tipo), New SqlClient.SqlParameter("@clasificacion", _clasificacion),
+                                            New SqlClient.SqlParameter("@numero", _numero), New SqlClient.SqlParameter("@fecha", If(_fecha, "")),
+                                            New SqlClient.SqlParameter("@glosa", _glosa.ToUpper.Trim), New SqlClient.SqlParameter("@linea", _linea),
+                                            New SqlClient.SqlParameter("@cuenta", _cuenta), New SqlClient.SqlParameter("@debe", "0" & _debe.Replace(",", ".")),
+                                            New SqlClient.SqlParameter("@haber", "0" & _haber.Replace(",", ".")), New SqlClient.SqlParameter("@glosa_linea", _glosa_linea.ToUpper.Trim),
+                                            New SqlClient.SqlParameter("@ctacte", _ctacte.Replace(".", "")), New SqlClient.SqlParameter("@item", IIf(IsNothing(_item), 0, _item)),
+                                            New SqlClient.SqlParameter("@tipo_docto", IIf(IsNothing(_tipo_docto), 0, _tipo_docto)), New SqlClient.SqlParameter("@num_docto", IIf(IsNothing(_num_docto), 0, _num_docto)),
+                                            New SqlClient.SqlParameter("@vencimiento", If(_vencimiento, "")), New SqlClient.SqlParameter("@analisis", IIf(IsNothing(_analisis), 0, _analisis)),
+                                            New SqlClient.SqlParameter("@uni_negocio", IIf(IsNothing(_uni_negocio), 0, _uni_negocio)), New SqlClient.SqlParameter("@moneda", IIf(IsNothing(_moneda), 0, _moneda)),
+                                            New SqlClient.SqlParameter("@tasa_cambio", If(IsNothing(_tasa_cambio), "0", _tasa_cambio.Replace(",", "."))),
+                                            New SqlClient.SqlParameter("@grupo", "0" & _grupo), New SqlClient.SqlParameter("@flujo", "0" & _flujo), New SqlClient.SqlParameter("@loging", If(login_id, "")))
     End Function
 
     Public Function Borrar() As Boolean
