@@ -32,10 +32,6 @@ Public Class ClsMigrador
     End Function
 
     Public Function Leer() As Boolean
-        Dim data As Boolean
-        data = True
-
-
-        Leer = data
+        Leer = True
     End Function
 End Class
