@@ -50,18 +50,14 @@ Module MdlGlobales
     End Sub
 
     Sub ErrorLog(ByVal sPathName As String, ByVal sErrMsg1 As String, Optional ByVal sErrMsg2 As String = Nothing)
-        Dim year1, month1, day1, sFecha As String
+        Dim sFecha As String
         Try
-
-            year1 = DateTime.Now.Year.ToString
-            month1 = DateTime.Now.Month.ToString
-            day1 = DateTime.Now.Day.ToString
 
             ' Only "/" is stripped, and the short date follows the current culture, so other
             ' separators stay in the file name.
-            sErrorTime = DateTime.Now.ToShortDateString().ToString().Replace("/", "")
+            sErrorTime = DateTime.Now.ToShortDateString().Replace("/", "")
             ' The header timestamp shows "/" even where the culture writes dates with "-".
-            sLogFormat = DateTime.Now.ToShortDateString().ToString().Replace("-", "/") & " " & DateTime.Now.ToLongTimeString().ToString() & " ==> "
+            sLogFormat = DateTime.Now.ToShortDateString().Replace("-", "/") & " " & DateTime.Now.ToLongTimeString() & " ==> "
 
             ' The date goes before the file name's extension, so a dot in a folder name stays. For
             ' example, "log\migrador_log.txt" with short date "05/03/2024" becomes
