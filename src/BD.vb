@@ -77,7 +77,7 @@ Public Class BD
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", ex.Message), info & " - " & ex.StackTrace & sql, show_err, MessageBoxIcon.Error, info, True)
                 Case ex.Number = 108
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", ex.Message), info & " - " & ex.StackTrace & sql, show_err, MessageBoxIcon.Error, info, True)
-                Case sql.ToString.ToUpper.Contains("SP_")
+                Case sql.ToUpper.Contains("SP_")
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", ex.Message), info & " - " & ex.StackTrace & sql, show_err, MessageBoxIcon.Error, info, True)
                 Case Else
                     Log(dirdellog, String.Format("ERROR – ‘{0}’", "Al Ejecutar Consulta "), ex.Message & " - " & info & "-" & ex.StackTrace & sql, True, MessageBoxIcon.Error, info, True)
