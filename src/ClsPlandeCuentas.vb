@@ -550,17 +550,17 @@ Public Class ClsPlandeCuentas
         _bd.CerrarBD()
     End Function
     ''' <summary>
-    ''' The periodo argument only decides whether to filter: 0 means every period. The value
-    ''' filtered on is the Periodo property, not the argument. tipo 1 checks the local chart and
-    ''' anything else the IFRS chart.
-    ''' </summary>
-    ''' <summary>
     ''' The value as SQL: the number, or NULL when it has none.
     ''' </summary>
     Private Shared Function Nulo(ByVal valor As Integer?) As String
         Return If(valor.HasValue, valor.Value.ToString, "NULL")
     End Function
 
+    ''' <summary>
+    ''' The periodo argument only decides whether to filter: 0 means every period. The value
+    ''' filtered on is the Periodo property, not the argument. tipo 1 checks the local chart and
+    ''' anything else the IFRS chart.
+    ''' </summary>
     Public Function Existen(ByVal periodo As Integer, ByVal tipo As Integer) As Boolean
         Existen = False
         Dim strSQL As String
