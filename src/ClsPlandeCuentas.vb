@@ -236,13 +236,13 @@ Public Class ClsPlandeCuentas
         ' Doubling single quotes keeps the value inside the literal, e.g. 1'0 is sent as '1''0'.
         strSQL = strSQL & " WHERE cuenta  = '" & Replace(_cuenta, "'", "''") & "'"
         strSQL = strSQL & " AND   periodo = " & _periodo.ToString
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Exit Function
-        If exec.Read Then
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Exit Function
+        If dr.Read Then
             Leer = True
             _isondatabase = True
         End If
-        exec.Close()
+        dr.Close()
         Me._bd.CerrarBD()
     End Function
 
@@ -255,16 +255,16 @@ Public Class ClsPlandeCuentas
         strSQL = " SELECT * FROM conPlanIFRS WHERE "
         strSQL = strSQL & "     cuenta = '" & Replace(_cuenta, "'", "''") & "'"
         strSQL = strSQL & " AND periodo = " & _periodo.ToString
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Exit Function
-        If exec.Read Then
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Exit Function
+        If dr.Read Then
             Leer_IFRS = True
             _isondatabase = True
         Else
             _isondatabase = False
             Leer_IFRS = False
         End If
-        exec.Close()
+        dr.Close()
         Me._bd.CerrarBD()
     End Function
 
@@ -532,13 +532,13 @@ Public Class ClsPlandeCuentas
             strSQL = strSQL & " AND PERIODO =0" & _periodo
         End If
 
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Exit Function
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Exit Function
         ' An ungrouped COUNT returns one row. The flag turns True only on a positive count; a zero
         ' count leaves it as it was.
-        If exec.HasRows Then
-            exec.Read()
-            If exec.Item("Total") > 0 Then
+        If dr.HasRows Then
+            dr.Read()
+            If dr.Item("Total") > 0 Then
                 Uso = True
                 _isondatabase = True
             End If
@@ -546,7 +546,7 @@ Public Class ClsPlandeCuentas
             _isondatabase = False
             Uso = False
         End If
-        exec.Close()
+        dr.Close()
         _bd.CerrarBD()
     End Function
     ''' <summary>
@@ -582,16 +582,16 @@ Public Class ClsPlandeCuentas
             End If
         End If
 
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Exit Function
-        If exec.HasRows Then
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Exit Function
+        If dr.HasRows Then
             Existen = True
         Else
             ' Only a miss changes the flag. A hit leaves it as it was.
             _isondatabase = False
             Existen = False
         End If
-        exec.Close()
+        dr.Close()
         _bd.CerrarBD()
     End Function
 

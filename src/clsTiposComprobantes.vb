@@ -54,14 +54,14 @@ Public Class ClsTiposComprobantes
         Dim strSQL As String
         strSQL = " SELECT * FROM conTipoComprobante "
         strSQL = strSQL & "WHERE codigo = '" & Replace(Me._codigo, "'", "''") & "'"
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Return func
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Return func
 
-        If exec.Read Then
+        If dr.Read Then
             func = True
             _isondatabase = True
         End If
-        exec.Close()
+        dr.Close()
         Return func
     End Function
 

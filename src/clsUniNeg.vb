@@ -47,16 +47,16 @@ Public Class ClsUniNeg
         strSQL = " SELECT * FROM conUnidadNegocio "
         strSQL = strSQL & "WHERE idunineg = '" & Replace(Me._codcen, "'", "''") & "'"
 
-        Dim exec As SqlDataReader = _bd.obtenerDatos(strSQL)
-        If IsNothing(exec) Then Return func
+        Dim dr As SqlDataReader = _bd.obtenerDatos(strSQL)
+        If IsNothing(dr) Then Return func
 
-        If exec.Read Then
+        If dr.Read Then
             _isondatabase = True
             func = True
             ' A description the caller has not set is taken from the row, so Grabar keeps it.
-            If Me._nomcen Is Nothing AndAlso Not IsDBNull(exec("descripcion")) Then Me._nomcen = exec("descripcion")
+            If Me._nomcen Is Nothing AndAlso Not IsDBNull(dr("descripcion")) Then Me._nomcen = dr("descripcion")
         End If
-        exec.Close()
+        dr.Close()
 
         Return func
     End Function
